@@ -39,9 +39,10 @@ Module DriveStub
             {"private_key_id", Guid.NewGuid().ToString("N")}, {"private_key", OpenSsl.StandardOutput.ReadToEnd()},
             {"client_email", "autoupdate@drive-stub.iam.gserviceaccount.com"}, {"token_uri", Root & "token"}}
         OpenSsl.WaitForExit()
-        IO.File.WriteAllText(IO.Path.Combine(Folder, "credentials.json.part"), Key.ToString())
-        IO.File.Move(IO.Path.Combine(Folder, "credentials.json.part"), IO.Path.Combine(Folder, "credentials.json"))
-        Console.WriteLine("Drive stand-in on " & Root & ", key in " & IO.Path.Combine(Folder, "credentials.json"))
+        Dim KeyFile As String = IO.Path.Combine(Folder, "credentials.json")
+        IO.File.WriteAllText(KeyFile & ".part", Key.ToString())
+        IO.File.Move(KeyFile & ".part", KeyFile)
+        Console.WriteLine("Drive stand-in on " & Root & ", key in " & KeyFile)
     End Sub
 
     Private Sub Answer(ByVal Request As Net.HttpListenerRequest, ByVal Response As Net.HttpListenerResponse)
@@ -72,9 +73,10 @@ Module DriveStub
                 Body = New IO.Compression.GZipStream(Body, IO.Compression.CompressionMode.Decompress)
             End If
             Dim Metadata As JObject = JObject.Parse(New IO.StreamReader(Body).ReadToEnd())
-            Dim Parent As String = IO.Path.Combine(Folder, CStr(Metadata("parents")(0)))
+            Dim ParentId As String = CStr(Metadata("parents")(0))
+            Dim Parent As String = IO.Path.Combine(Folder, ParentId)
             If Not IO.Directory.Exists(Parent) Then
-                Send(Response, 404, ErrorJson(404, "File not found: " & CStr(Metadata("parents")(0))))
+                Send(Response, 404, ErrorJson(404, "File not found: " & ParentId))
                 Return
             End If
             Dim UploadId As String = Guid.NewGuid().ToString("N")
