@@ -3,14 +3,15 @@ Public Class frmProgress
     Public CurIteration As Integer
     Public UseTimer As Boolean = True
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
-        ' The bar is held at 99 and never reaches 100 by itself. Once there, each tick returns
-        ' before the close check.
+        ' The bar is held at 99 and never reaches 100 by itself. Once there, each tick only checks
+        ' whether the work is done.
         If ProgressBar1.Value + 1 > 99 Then
             ProgressBar1.Value = 99
             My.Application.DoEvents()
+            If CurIteration = TotalIterations Then Me.Close()
             Exit Sub
         End If
-        If CurIteration / TotalIterations > (ProgressBar1.Value + 1) / 100 Then
+        If CurIteration / TotalIterations < (ProgressBar1.Value + 1) / 100 Then
         Else
             ProgressBar1.Value = ProgressBar1.Value + 1
         End If
