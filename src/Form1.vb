@@ -95,8 +95,8 @@ Public Class Form1
         End
     End Sub
     Private Sub UploadDatabases(DBLocation As String, UMID As String)
-        ' Errors that match the cases at L0 resume at the statement after the one that failed, so
-        ' that statement is skipped, not retried.
+        ' A file still in use is retried after a pause; other errors that match the cases at L0
+        ' resume at the statement after the one that failed, so that statement is skipped.
         On Error GoTo L0
         If My.Computer.FileSystem.FileExists(GetAppPath() & "\TakeOwnershipOfRhinoDB.bat") = False Then
             MsgBox("COULD NOT LOCATE PERMISSIONS BATCH FILE, DATABASE BACKUP WILL BE CANCELLED")
@@ -121,6 +121,7 @@ Public Class Form1
         If vss.Status.Equals(ServiceProcess.ServiceControllerStatus.Stopped) = False And vss.Status.Equals(ServiceProcess.ServiceControllerStatus.StopPending) = False Then
             vss.Stop()
         End If
+        Dim ServicesStopped As Boolean = True
 
         Dim FileName As String
 
@@ -169,21 +170,26 @@ Public Class Form1
         FileName = BackupFolder & "RhinoDB " & Now.ToString.Replace("/", "-").Replace(":", "꞉") & ".zip"
         IO.Compression.ZipFile.CreateFromDirectory(DBLocation, FileName)
         UploadZipFile(FileName, UMID)
-        ' Services restart only after the zip is written and uploaded. The loops below block until
-        ' both report Running.
+        ' Services restart after the zip is written and uploaded, or after L0 reports an error once
+        ' they were stopped. The loops below block until both report Running.
+RestartServices:
+        ServicesStopped = False
         sc.Start()
         vss.Start()
         While Not sc.Status.Equals(ServiceProcess.ServiceControllerStatus.Running)
             System.Threading.Thread.Sleep(100)
+            sc.Refresh()
         End While
         While Not vss.Status.Equals(ServiceProcess.ServiceControllerStatus.Running)
             System.Threading.Thread.Sleep(100)
+            vss.Refresh()
         End While
         Exit Sub
 L0:
         If Err.Description.Contains("being used by another process") Then
             System.Threading.Thread.Sleep(500)
-            Resume Next
+            If IO.File.Exists(FileName) Then IO.File.Delete(FileName)
+            Resume
         End If
         If Err.Description.ToUpper.Contains("RHINOFAB") Then
             Resume Next
@@ -197,6 +203,7 @@ L0:
             End If
         End If
         MsgBox(Err.Description)
+        If ServicesStopped Then Resume RestartServices
         Exit Sub
         Resume
     End Sub

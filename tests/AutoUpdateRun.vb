@@ -13,6 +13,7 @@ Public Class AutoUpdateRun
     Public ReadOnly Db As String = Path.Combine(Folder, "db")
     Public Output As String
     Public Messages As Integer
+    Public StoppedServices As String = ""
     Private ReadOnly Started As New List(Of Process)
 
     Public Sub New()
@@ -63,6 +64,7 @@ Public Class AutoUpdateRun
         Info.UseShellExecute = False
         Info.WorkingDirectory = Folder
         Info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Info.EnvironmentVariables("STOPPED_SERVICES") = StoppedServices
         Dim Update As Process = Process.Start(Info)
         Dim Answered As New HashSet(Of String)
         Dim Clock As Stopwatch = Stopwatch.StartNew()

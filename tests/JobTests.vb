@@ -51,6 +51,18 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub AFailedBackupReportsAndStartsTheServicesAgain()
+        Using R As New AutoUpdateRun
+            R.StoppedServices = "SQLWriter"
+            R.Run(Path.Combine(R.Folder, "no-db"), "FOLDER")
+
+            Assert.Equal({"TakeOwnershipOfRhinoDB.bat ran", "Stopped MSSQL$SQLEXPRESS", "Started MSSQL$SQLEXPRESS", "Started SQLWriter"},
+                         R.Output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
+            Assert.Equal(2, R.Messages)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ThreeLinesBackUpAndStartTheNamedExe()
         Using R As New AutoUpdateRun
             File.WriteAllText(Path.Combine(R.App, "App.exe"), "#!/bin/sh" & vbLf & "echo ran > " & Path.Combine(R.App, "started.txt") & vbLf)
