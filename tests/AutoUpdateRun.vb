@@ -11,7 +11,7 @@ Public Class AutoUpdateRun
     Public ReadOnly Exe As String = Path.Combine(Folder, "exe")
     Public ReadOnly App As String = Path.Combine(Folder, "App")
     Public ReadOnly Db As String = Path.Combine(Folder, "db")
-    Public Output As String
+    Public Output As String()
     Public Messages As Integer
     Public StoppedServices As String = ""
     Private ReadOnly Started As New List(Of Process)
@@ -76,7 +76,7 @@ Public Class AutoUpdateRun
             Next
         Loop
         Messages = Answered.Count
-        Output = File.ReadAllText(Path.Combine(Folder, "output.txt"))
+        Output = File.ReadAllLines(Path.Combine(Folder, "output.txt"))
     End Sub
 
     ''' <summary>Waits up to 20 seconds for a file that another process writes.</summary>

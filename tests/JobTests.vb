@@ -44,8 +44,7 @@ Public Class JobTests
             Assert.StartsWith("RhinoDB ", Path.GetFileName(Backup))
             Assert.Equal({"Rhino.mdf", "Rhino_log.ldf"}, AutoUpdateRun.Entries(Backup))
             Assert.Equal(File.ReadAllBytes(Backup), File.ReadAllBytes(Path.Combine(R.Drive, "FOLDER", Path.GetFileName(Backup))))
-            Assert.Equal({"TakeOwnershipOfRhinoDB.bat ran", "Stopped MSSQL$SQLEXPRESS", "Stopped SQLWriter", "Started MSSQL$SQLEXPRESS", "Started SQLWriter"},
-                         R.Output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
+            Assert.Equal({"TakeOwnershipOfRhinoDB.bat ran", "Stopped MSSQL$SQLEXPRESS", "Stopped SQLWriter", "Started MSSQL$SQLEXPRESS", "Started SQLWriter"}, R.Output)
             Assert.Equal(1, R.Messages)
         End Using
     End Sub
@@ -56,8 +55,7 @@ Public Class JobTests
             R.StoppedServices = "SQLWriter"
             R.Run(Path.Combine(R.Folder, "no-db"), "FOLDER")
 
-            Assert.Equal({"TakeOwnershipOfRhinoDB.bat ran", "Stopped MSSQL$SQLEXPRESS", "Started MSSQL$SQLEXPRESS", "Started SQLWriter"},
-                         R.Output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
+            Assert.Equal({"TakeOwnershipOfRhinoDB.bat ran", "Stopped MSSQL$SQLEXPRESS", "Started MSSQL$SQLEXPRESS", "Started SQLWriter"}, R.Output)
             Assert.Equal(2, R.Messages)
         End Using
     End Sub
@@ -83,7 +81,7 @@ Public Class JobTests
 
             Assert.False(Directory.Exists(Path.Combine(R.Folder, "C:")))
             Assert.Empty(Directory.GetFiles(Path.Combine(R.Drive, "FOLDER")))
-            Assert.DoesNotContain("Stopped", R.Output)
+            Assert.DoesNotContain(R.Output, Function(Line) Line.Contains("Stopped"))
             Assert.Equal(2, R.Messages)
         End Using
     End Sub
