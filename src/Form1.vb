@@ -95,9 +95,9 @@ Public Class Form1
         End
     End Sub
     Private Sub UploadDatabases(DBLocation As String, UMID As String)
-        ' A file still in use is retried after a pause; other errors that match the cases at L0
-        ' resume at the statement after the one that failed, so that statement is skipped.
-        On Error GoTo L0
+        ' A file still in use is retried after a pause; other errors that match the cases at
+        ' ErrorHandler resume at the statement after the one that failed, so that one is skipped.
+        On Error GoTo ErrorHandler
         If My.Computer.FileSystem.FileExists(GetAppPath() & "\TakeOwnershipOfRhinoDB.bat") = False Then
             MsgBox("COULD NOT LOCATE PERMISSIONS BATCH FILE, DATABASE BACKUP WILL BE CANCELLED")
             Exit Sub
@@ -170,8 +170,8 @@ Public Class Form1
         FileName = BackupFolder & "RhinoDB " & Now.ToString.Replace("/", "-").Replace(":", "꞉") & ".zip"
         IO.Compression.ZipFile.CreateFromDirectory(DBLocation, FileName)
         UploadZipFile(FileName, UMID)
-        ' Services restart after the zip is written and uploaded, or after L0 reports an error once
-        ' they were stopped. The loops below block until both report Running.
+        ' Services restart after the zip is written and uploaded, or after ErrorHandler reports an
+        ' error once they were stopped. The loops below block until both report Running.
 RestartServices:
         ServicesStopped = False
         sc.Start()
@@ -185,7 +185,7 @@ RestartServices:
             vss.Refresh()
         End While
         Exit Sub
-L0:
+ErrorHandler:
         If Err.Description.Contains("being used by another process") Then
             System.Threading.Thread.Sleep(500)
             If IO.File.Exists(FileName) Then IO.File.Delete(FileName)

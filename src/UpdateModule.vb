@@ -29,7 +29,7 @@ Public Module UpdateModule
     ''' DriveBaseUri, when not empty, replaces Google's address.
     ''' </summary>
     Public Sub InitializeGoogleApi()
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim Initializer As New BaseClientService.Initializer
         Initializer.HttpClientInitializer = CredentialFactory.FromFile(Of ServiceAccountCredential)(GetAppPath() & "\credentials.json").ToGoogleCredential().CreateScoped(DriveService.Scope.Drive)
         Initializer.ApplicationName = "AutoUpdate"
@@ -37,7 +37,7 @@ Public Module UpdateModule
         If BaseUri <> "" Then Initializer.BaseUri = BaseUri
         Service = New DriveService(Initializer)
         Exit Sub
-L0:
+ErrorHandler:
         Form1.ErrorMessage("InitializeGoogleApi")
     End Sub
 
@@ -45,7 +45,7 @@ L0:
     ''' Downloads the Drive file FileId to tempDLLocation while Form1.Timer1 shows its progress.
     ''' </summary>
     Public Sub DownloadFile(ByVal FileId As String)
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If Service Is Nothing Then InitializeGoogleApi()
         Dim Request As FilesResource.GetRequest = Service.Files.Get(FileId)
         Request.Fields = "id, name, size"
@@ -66,7 +66,7 @@ L0:
         My.Application.DoEvents()
         Form1.Timer1.Stop()
         Exit Sub
-L0:
+ErrorHandler:
         Form1.Timer1.Stop()
         Form1.ErrorMessage("DownloadFile")
     End Sub
@@ -79,12 +79,12 @@ L0:
     ''' Zips the application folder to "&lt;folder&gt; Backup.zip" beside it, replacing the last one.
     ''' </summary>
     Public Sub ZipFiles(ByVal Folder As String)
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim FileName As String = Folder.TrimEnd("\"c, "/"c) & " Backup.zip"
         If IO.File.Exists(FileName) Then IO.File.Delete(FileName)
         IO.Compression.ZipFile.CreateFromDirectory(Folder, FileName)
         Exit Sub
-L0:
+ErrorHandler:
         Form1.ErrorMessage("ZipFiles")
     End Sub
 
@@ -92,7 +92,7 @@ L0:
     ''' Ends the running application (ApplicationName, or RhinoFab when none is given).
     ''' </summary>
     Public Sub KillDLLs()
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim Name As String = "RhinoFab"
         If ApplicationName <> "" Then Name = IO.Path.GetFileNameWithoutExtension(ApplicationName)
         For Each Running As Process In Process.GetProcessesByName(Name)
@@ -100,7 +100,7 @@ L0:
             Running.WaitForExit()
         Next
         Exit Sub
-L0:
+ErrorHandler:
         Form1.ErrorMessage("KillDLLs")
     End Sub
 
@@ -108,7 +108,7 @@ L0:
     ''' Extracts the zip at tempDLLocation into Folder, replacing files and making sub-folders.
     ''' </summary>
     Public Sub ExtractZip(ByVal Folder As String)
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Using Archive = IO.Compression.ZipFile.OpenRead(tempDLLocation)
             For Each Entry As IO.Compression.ZipArchiveEntry In Archive.Entries
                 Dim Target As String = IO.Path.Combine(Folder, Entry.FullName)
@@ -121,7 +121,7 @@ L0:
             Next
         End Using
         Exit Sub
-L0:
+ErrorHandler:
         Form1.ErrorMessage("ExtractZip")
     End Sub
 
@@ -129,7 +129,7 @@ L0:
     ''' Uploads the zip FileName as application/zip into the Drive folder whose id is UMID.
     ''' </summary>
     Public Sub UploadZipFile(ByVal FileName As String, ByVal UMID As String)
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim Metadata As New Google.Apis.Drive.v3.Data.File
         Metadata.Name = IO.Path.GetFileName(FileName)
         Metadata.Parents = New List(Of String) From {UMID}
@@ -138,7 +138,7 @@ L0:
             If Upload.Exception IsNot Nothing Then Throw Upload.Exception
         End Using
         Exit Sub
-L0:
+ErrorHandler:
         Form1.ErrorMessage("UploadZipFile")
     End Sub
 End Module
