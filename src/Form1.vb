@@ -8,7 +8,7 @@ Imports Google.Apis.Drive.v3.Data
 Public Class Form1
     Public frmProgress1 As frmProgress
     Public ApplicationFolder As String
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles btnStart.Click
+    Private Sub btnStart_Click(sender As Object, e As EventArgs) Handles btnStart.Click
         Me.Cursor = Cursors.WaitCursor
 
         Me.Cursor = Cursors.Default

@@ -20,7 +20,7 @@ Public Class frmProgress
         If CurIteration = TotalIterations Then Me.Close()
     End Sub
 
-    Private Sub frmProgrss_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub frmProgress_Load(sender As Object, e As EventArgs) Handles Me.Load
         ' UseTimer is read once here, so it must be set before Show.
         If UseTimer = True Then
             Timer1.Interval = 10
