@@ -20,7 +20,7 @@ Public Class Form1
         ' short and change the mode chosen below.
         Dim DataList As New ArrayList
         Dim Reader As IO.StreamReader = New IO.StreamReader(GetAppPath() & "\UpdateInfo.txt")
-        Dim NoUpdate As Boolean
+        Dim BackupDatabase As Boolean
         Dim Current As String
         Dim LineIn As String
         Using Reader
@@ -30,7 +30,7 @@ Public Class Form1
                 LineIn = NullCheckStr(Reader.ReadLine)
             Loop
         End Using
-        NoUpdate = False
+        BackupDatabase = False
         ' The line count picks the mode. 4 lines: update only. 6 lines: update plus database
         ' backup, with the first two lines as database folder and id. 2 or 3 lines: backup only,
         ' with an optional executable name. Any other count does neither and only launches.
@@ -40,13 +40,13 @@ Public Class Form1
                 tempDLLocation = DataList(3)
                 ApplicationFolder = DataList(4)
                 ApplicationName = DataList(5)
-                NoUpdate = True
+                BackupDatabase = True
             ElseIf DataList.Count = 4 Then
                 Current = DataList(0)
                 tempDLLocation = DataList(1)
                 ApplicationFolder = DataList(2)
                 ApplicationName = DataList(3)
-                NoUpdate = False
+                BackupDatabase = False
             End If
 
             frmProgress1 = New frmProgress
@@ -74,9 +74,9 @@ Public Class Form1
 
         ElseIf DataList.Count = 2 Or DataList.Count = 3 Then
             If DataList.Count = 3 Then ApplicationName = DataList(2)
-            NoUpdate = True
+            BackupDatabase = True
         End If
-        If NoUpdate Then
+        If BackupDatabase Then
             UploadDatabases(DataList(0), DataList(1))
         End If
 
