@@ -107,7 +107,7 @@ Public Class Form1
         ChangeDBOwnership.UseShellExecute = True
         ChangeDBOwnership.WindowStyle = ProcessWindowStyle.Normal
 
-        Dim StatusOfDB As Process = Process.Start(ChangeDBOwnership)
+        Process.Start(ChangeDBOwnership)
         ' The batch file is not waited on; this pause only gives it a head start.
         System.Threading.Thread.Sleep(1000)
         InitializeGoogleApi()
@@ -215,8 +215,8 @@ ErrorHandler:
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         ' Download percent fills the first half of the bar: "80" gives 40.
         OverallProgress = Val(dlProgress) / 2
-        frmProgress1.CurIteration = Val(OverallProgress)
-        frmProgress1.ProgressBar1.Value = Val(OverallProgress)
+        frmProgress1.CurIteration = OverallProgress
+        frmProgress1.ProgressBar1.Value = OverallProgress
         frmProgress1.ProgressBar1.Refresh()
         If dlProgress = "100" Then
             Exit Sub
